@@ -480,6 +480,7 @@ Public Class MireRix_Handler
       Case LabCollection.Station_ID
         ERR10(e)
         ERR40(e)
+        ERR38(e)
       Case LabCollection.Sample_Start_Depth
         ERR19(e)
       Case LabCollection.Sample_Depth_Units

@@ -47,4 +47,11 @@ Public Class Harness
         Next
     End Sub
 
+    ''' <summary>
+    ''' Asserts that the cell shows the handler's text of exactly these codes; none, no error.
+    ''' </summary>
+    Public Sub AssertErrors(row As DataRow, column As String, ParamArray codes() As EddErrors)
+        Assert.Equal(String.Join(" ", codes.Select(AddressOf Handler.ErrorMessage)), row.GetColumnError(column))
+    End Sub
+
 End Class
