@@ -48,6 +48,19 @@ Public Class Harness
     End Sub
 
     ''' <summary>
+    ''' A row of a table made as a function expects it, one column a cell: name, value...
+    ''' </summary>
+    Public Shared Function MadeRow(tableName As String, ParamArray cells() As Object) As DataRow
+        Dim table As New DataTable(tableName)
+        For i As Integer = 0 To cells.Length - 1 Step 2
+            table.Columns.Add(cells(i), If(cells(i + 1) Is DBNull.Value, GetType(String), cells(i + 1).GetType))
+        Next
+        Dim row As DataRow = table.Rows.Add()
+        SetCells(row, cells)
+        Return row
+    End Function
+
+    ''' <summary>
     ''' Asserts that the cell shows the handler's text of exactly these codes; none, no error.
     ''' </summary>
     Public Sub AssertErrors(row As DataRow, column As String, ParamArray codes() As EddErrors)
