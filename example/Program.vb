@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The start: does the host's part. Loads a format and an EDD, runs the handler's checks and
-''' prints each error the handler marks.
+''' prints each value the handler fills in and each error it marks.
 ''' </summary>
 Module Program
 
@@ -31,11 +31,16 @@ Module Program
         Next
 
         ' The check pass: every cell is set to its own value, in column order, so that each rule
-        ' runs with the whole EDD present.
+        ' runs with the whole EDD present; then each value the handler filled in on the row is printed.
         For Each table As DataTable In efd.Tables
-            For Each row As DataRow In table.Rows
+            For n As Integer = 0 To table.Rows.Count - 1
+                Dim row As DataRow = table.Rows(n)
+                Dim before() As Object = row.ItemArray
                 For Each column As DataColumn In table.Columns
                     row(column) = row(column)
+                Next
+                For Each column As DataColumn In table.Columns
+                    If Not Object.Equals(before(column.Ordinal), row(column)) Then Console.WriteLine("{0} row {1} {2} = {3}", table.TableName, n + 1, column.ColumnName, row(column))
                 Next
             Next
         Next
