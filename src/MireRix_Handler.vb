@@ -672,7 +672,7 @@ Public Class MireRix_Handler
         End If
         ' A cached False does not end the check. The Location section and the database are
         ' searched again, so a station added to Location later clears the error.
-        If Location_v1.Select(String.Format("Station_ID = '{0}'", _stationID)).Length > 0 Then
+        If Location_v1.Select(String.Format("Station_ID = '{0}'", _stationID.Replace("'", "''"))).Length > 0 Then
           RemoveError(e.Row, e.Column, EddErrors.LocSta_ID_Exist)
           If Not _dbStationIDs.ContainsKey(_stationID) Then
             _dbStationIDs.Add(_stationID, True)
@@ -780,7 +780,7 @@ Public Class MireRix_Handler
       End If
 
       ' Result_Value_Unit not required if Characteristic_Name ends with the phrase '(Choice List)'; chance that this error is removed, even though an error was added on the above code.
-      If .Item("Characteristic_Name").ToString.EndsWith("(choice list)") AndAlso String.IsNullOrEmpty(.Item("Result_Value_Unit").ToString) Then
+      If .Item("Characteristic_Name").ToString.EndsWith("(choice list)", StringComparison.OrdinalIgnoreCase) AndAlso String.IsNullOrEmpty(.Item("Result_Value_Unit").ToString) Then
         RemoveError(e.Row, e.Row.Table.Columns.Item("Result_Value_Unit"), EddErrors.LabRes_ResvalUnid_Miss)
       End If
 
@@ -792,11 +792,13 @@ Public Class MireRix_Handler
         With e.Row
             ' Parent_Sample_ID must have a corresponding parent value in LabCollecton.SampleID. 
             If Not String.IsNullOrEmpty(.Item("Parent_Sample_ID").ToString) Then
-                If LabCollection_v1.Select(String.Format("Sample_ID = '{0}'", .Item("Parent_Sample_ID"))).Length > 0 Then
+                If LabCollection_v1.Select(String.Format("Sample_ID = '{0}'", .Item("Parent_Sample_ID").ToString.Replace("'", "''"))).Length > 0 Then
                     RemoveError(e.Row, e.Row.Table.Columns.Item("Parent_Sample_ID"), EddErrors.LabSam_ParentId_Chk)
                 Else
                     AddError(e.Row, e.Row.Table.Columns.Item("Parent_Sample_ID"), EddErrors.LabSam_ParentId_Chk)
                 End If
+            Else
+                RemoveError(e.Row, e.Row.Table.Columns.Item("Parent_Sample_ID"), EddErrors.LabSam_ParentId_Chk)
             End If
         End With
     End Sub
@@ -885,7 +887,7 @@ Public Class MireRix_Handler
         With e.Row
             ' Sample_ID must have a parent record in the LabCollection.Sample_ID field
             If Not String.IsNullOrEmpty(.Item("Sample_ID").ToString) Then
-                If LabCollection_v1.Select(String.Format("Sample_ID = '{0}'", .Item("Sample_ID"))).Length > 0 Then
+                If LabCollection_v1.Select(String.Format("Sample_ID = '{0}'", .Item("Sample_ID").ToString.Replace("'", "''"))).Length > 0 Then
                     RemoveError(e.Row, e.Row.Table.Columns.Item("Sample_ID"), EddErrors.LabSam_ID_Mis)
                     Exit Sub
                 Else
@@ -913,12 +915,12 @@ Public Class MireRix_Handler
             ' When Analysis_Date is empty, or no LabCollection row with this Sample_ID has a
             ' Sample_Date, the method returns without touching the error. Any earlier error stays
             ' until a later comparison clears it.
-            If LabCollection_v1.Select(String.Format("Sample_Date IS NOT NULL AND Sample_ID = '{0}'", e.Row.Item("Sample_ID"))).Length = 0 Then Exit Sub
+            If LabCollection_v1.Select(String.Format("Sample_Date IS NOT NULL AND Sample_ID = '{0}'", e.Row.Item("Sample_ID").ToString.Replace("'", "''"))).Length = 0 Then Exit Sub
 
             ' Compares the full date and time against the first LabCollection row with this
             ' Sample_ID. An analysis one hour before sampling on the same day fails; the same
             ' instant passes.
-            If CDate(.Item("Analysis_Date")) < CDate(LabCollection_v1.Select(String.Format("Sample_ID = '{0}'", .Item("Sample_ID")))(0).Item("Sample_Date")) Then
+            If CDate(.Item("Analysis_Date")) < CDate(LabCollection_v1.Select(String.Format("Sample_ID = '{0}'", .Item("Sample_ID").ToString.Replace("'", "''")))(0).Item("Sample_Date")) Then
                 AddError(e.Row, e.Row.Table.Columns.Item("Analysis_Date"), EddErrors.LabRes_AnaDate_Mis)
             Else
                 RemoveError(e.Row, e.Row.Table.Columns.Item("Analysis_Date"), EddErrors.LabRes_AnaDate_Mis)
@@ -929,9 +931,9 @@ Public Class MireRix_Handler
     Public Sub ERR26(e As DataColumnChangeEventArgs, columnIndex As Integer)
         With e.Row
             If String.IsNullOrEmpty(.Item(columnIndex).ToString) Then Exit Sub
-            If LabCollection_v1.Select(String.Format("Sample_Date IS NOT NULL AND Sample_ID = '{0}'", .Item("Sample_ID"))).Length = 0 Then Exit Sub
+            If LabCollection_v1.Select(String.Format("Sample_Date IS NOT NULL AND Sample_ID = '{0}'", .Item("Sample_ID").ToString.Replace("'", "''"))).Length = 0 Then Exit Sub
             ' Prep_Date and/or Leachate Date cannot precede LabCollection.Sample_Date.
-            If CDate(.Item(columnIndex)) < CDate(LabCollection_v1.Select(String.Format("Sample_ID = '{0}'", .Item("Sample_ID")))(0).Item("Sample_Date")) Then
+            If CDate(.Item(columnIndex)) < CDate(LabCollection_v1.Select(String.Format("Sample_ID = '{0}'", .Item("Sample_ID").ToString.Replace("'", "''")))(0).Item("Sample_Date")) Then
                 AddError(e.Row, e.Row.Table.Columns.Item(columnIndex), EddErrors.LabRes_PrepLeaDate_Mis)
             Else
                 RemoveError(e.Row, e.Row.Table.Columns.Item(columnIndex), EddErrors.LabRes_PrepLeaDate_Mis)
@@ -1116,7 +1118,7 @@ Public Class MireRix_Handler
       If .IsNull("Station_ID") AndAlso Not .IsNull("Sample_Type") Then
         ' Sample_Type is matched against the activity_type_code values read from the schema; an
         ' unknown type clears the error.
-        Dim dr() As DataRow = dtActivityType.Select(String.Format("activity_code='{0}'", .Item("Sample_Type").ToString))
+        Dim dr() As DataRow = dtActivityType.Select(String.Format("activity_code='{0}'", .Item("Sample_Type").ToString.Replace("'", "''")))
         If dr.Length > 0 Then
           If dr(0)("location_required").ToString.ToUpper = "Y" Then
             ' LabSta_ID_Req has no case in ErrorMessage, so its text comes from the base handler.

@@ -97,6 +97,9 @@ Public Class CheckTests
         h.AssertErrors(row, "Result_Value", EddErrors.LabRes_ResVal_Clist)
         row("Result_Value") = "Clear"
         h.AssertErrors(row, "Result_Value")
+        ' ERR16: a choice-list characteristic needs no unit, even for a numeric value.
+        Harness.SetCells(row, "Result_Value", "5", "Result_Value_Unit", DBNull.Value)
+        h.AssertErrors(row, "Result_Value_Unit")
 
         ' ERR43: a detection limit unit needs a reporting or detection limit.
         row("Detection_Limit_Unit") = "mg/L"
