@@ -1313,13 +1313,13 @@ Private Sub PopulateCompanyName(ByVal e As DataColumnChangeEventArgs)
         ' GetSampleIDFacility returns -1 when the sample is in neither the package nor the
         ' database. A new id is then requested from the connection, and the tempFac value set by
         ' that miss is cleared.
-        Dim irid As Integer = GetSampleIDFacility(eddRow, targetRow)
-        If irid = -1 Then
-            irid = _efd.package.Connection.NewId()
+        Dim sampleID As Integer = GetSampleIDFacility(eddRow, targetRow)
+        If sampleID = -1 Then
+            sampleID = _efd.package.Connection.NewId()
             tempFac = String.Empty
 
         End If
-        Return irid
+        Return sampleID
     End Function
 
     ''' <Summary>
@@ -1360,8 +1360,8 @@ Private Sub PopulateCompanyName(ByVal e As DataColumnChangeEventArgs)
     ''' <summary>
     ''' Hold the result and key of the previous GetTestID call between rows.
     ''' </summary>
-    Dim cocTestID As Integer
-    Dim lastTestAlternaleKey As TestAlternateKey
+    Dim lastTestID As Integer
+    Dim lastTestAlternateKey As TestAlternateKey
 
     ''' <Summary>
     ''' Returns the ID of the test that matches the alternate key in the EDD row. Returns -1 if the test does not exist.
@@ -1369,7 +1369,7 @@ Private Sub PopulateCompanyName(ByVal e As DataColumnChangeEventArgs)
     Public Function GetTestID(eddRow As DataRow, targetRow As DataRow) As Integer
 
         Dim currentKey As TestAlternateKey = New TestAlternateKey
-        Dim detemined_dataview As DataView
+        Dim testView As DataView
 
         If Equals(eddRow.Table.TableName, "FieldCollection") Then
 
@@ -1390,8 +1390,8 @@ Private Sub PopulateCompanyName(ByVal e As DataColumnChangeEventArgs)
         'Look at the previous alternate key. If the current alternate key matches the previous alternate key, don't waste resources getting the
         'DataView of dt_test and finding the test_id. Just use the stored test_id. 
 
-        If Not Me.lastTestAlternaleKey.Equals(currentKey) Then
-            Me.lastTestAlternaleKey = currentKey
+        If Not Me.lastTestAlternateKey.Equals(currentKey) Then
+            Me.lastTestAlternateKey = currentKey
             Dim sb As New StringBuilder(255)
 
             sb.Append("sample_id = '" & currentKey.sample_id & "' " & "AND " & "analytic_method = '" & currentKey.analytic_method.Replace("'", "''") & "' ")
@@ -1405,20 +1405,20 @@ Private Sub PopulateCompanyName(ByVal e As DataColumnChangeEventArgs)
 
             ' DefaultView is shared with anything else reading dt_test, so its RowFilter is saved
             ' here and restored once the test_id is read.
-            detemined_dataview = targetRow.Table.DataSet.Tables("dt_test").DefaultView
-            Dim _rowfilter As String = detemined_dataview.RowFilter
-            detemined_dataview.RowFilter = sb.ToString
+            testView = targetRow.Table.DataSet.Tables("dt_test").DefaultView
+            Dim _rowfilter As String = testView.RowFilter
+            testView.RowFilter = sb.ToString
 
-            If detemined_dataview.Count > 0 Then
-                Me.cocTestID = detemined_dataview.Item(0)("test_id")
+            If testView.Count > 0 Then
+                Me.lastTestID = testView.Item(0)("test_id")
             Else
-                Me.cocTestID = -1
+                Me.lastTestID = -1
             End If
-            detemined_dataview.RowFilter = _rowfilter
+            testView.RowFilter = _rowfilter
 
         End If
 
-        Return Me.cocTestID
+        Return Me.lastTestID
     End Function
 
     Public Function GetCOCId(eddRow As DataRow) As Integer
