@@ -46,7 +46,7 @@ Public Class MireRix_Handler
     Dim dtActivityType As New Data.DataTable("ActivityType")
     Dim cocIds As New Dictionary(Of String, Integer)
 
-#Region "ErrorMessage"
+#Region "Column ordinals"
 
     ''' <summary>
     ''' These ordinals must match the column positions of each table in the format definition. The
@@ -454,13 +454,13 @@ Public Class MireRix_Handler
       Case FieldCollection.CrestGage_Last_Date_Checked
         ERR37(e)
 
-      Case 2
-      Case 3
-      Case 4
-      Case 6
-      Case 8
-      Case 10
-      Case 12
+      Case FieldCollection.Sample_Date
+      Case FieldCollection.Personnel
+      Case FieldCollection.Matrix
+      Case FieldCollection.End_Depth
+      Case FieldCollection.Composite_YN
+      Case FieldCollection.Sampling_Comments
+      Case FieldCollection.Characteristic_Name
 
     End Select
 
@@ -524,17 +524,17 @@ Public Class MireRix_Handler
 
       Case LabResult.Detection_Limit_Unit
         ERR29(e)
-        ERR43(e) ' ERR43
+        ERR43(e)
 
       Case LabResult.Leachate_Date
         ERR26(e, LabResult.Leachate_Date)
 
       Case LabResult.Lower_Reporting_Limit
         ERR28(e)
-        ERR43(e) ' ERR43
+        ERR43(e)
 
       Case LabResult.Method_Detection_Limit
-        ERR43(e) ' ERR43
+        ERR43(e)
 
       Case LabResult.Prep_Date
         ERR26(e, LabResult.Prep_Date)
@@ -548,7 +548,7 @@ Public Class MireRix_Handler
 
       Case LabResult.Result_Value_Unit
         ERR16(e)
-        ERR42(e) ' ERR42
+        ERR42(e)
 
       Case LabResult.Sample_ID
         ERR24(e)
