@@ -234,7 +234,7 @@ Public Class MireRix_Handler
                         Case "county_code"
                         Case "result_value_code"
                             For Each obj As XmlSchemaObject In DirectCast(DirectCast(xo, XmlSchemaSimpleType).Content, XmlSchemaSimpleTypeRestriction).Facets
-                                If obj.[GetType]().Name = "XmlSchemaEnumerationFacet" Then
+                                If TypeOf obj Is XmlSchemaEnumerationFacet Then
                                     Dim newDr As DataRow = dtResultValue.NewRow()
                                     newDr("result_code") = DirectCast(obj, XmlSchemaEnumerationFacet).Value.Trim
                                     ' The first unrecognised attribute of each enumeration value
@@ -249,11 +249,11 @@ Public Class MireRix_Handler
                             Next
                         Case "activity_type_code"
                             For Each obj As XmlSchemaObject In DirectCast(DirectCast(xo, XmlSchemaSimpleType).Content, XmlSchemaSimpleTypeRestriction).Facets
-                                If obj.[GetType]().Name = "XmlSchemaEnumerationFacet" Then
+                                If TypeOf obj Is XmlSchemaEnumerationFacet Then
                                     Dim newDr As DataRow = dtActivityType.NewRow()
                                     newDr("activity_code") = DirectCast(obj, XmlSchemaEnumerationFacet).Value.Trim
                                     If DirectCast(obj, XmlSchemaEnumerationFacet).UnhandledAttributes.Length > 0 Then
-                                        For Each attr As System.Xml.XmlAttribute In DirectCast(obj, XmlSchemaEnumerationFacet).UnhandledAttributes
+                                        For Each attr As XmlAttribute In DirectCast(obj, XmlSchemaEnumerationFacet).UnhandledAttributes
                                             ' Attribute names are compared lower-cased, including
                                             ' the "edd:" prefix. Y/N values are stored
                                             ' upper-cased, which is the form ERR40 compares
